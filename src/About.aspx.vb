@@ -1,0 +1,11 @@
+''' <summary>
+''' Page with no server-side behaviour of its own.
+''' </summary>
+Public Class About
+    Inherits System.Web.UI.Page
+
+    Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+
+    End Sub
+
+End Class
