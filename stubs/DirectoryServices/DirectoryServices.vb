@@ -27,9 +27,11 @@ Public Class DirectoryEntry
     Implements IDisposable
 
     Friend ReadOnly Connection As New LdapConnection
+    Friend ReadOnly NamingContext As String
 
     Public Sub New()
         Connection.Connect("localhost", 389)
+        NamingContext = Connection.Read("", New String() {"namingContexts"}).getAttribute("namingContexts").StringValue
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -52,11 +54,9 @@ Public Class DirectorySearcher
     Public ReadOnly Property Sort As New SortOption
 
     Public Function FindAll() As SearchResultCollection
-        Dim connection As LdapConnection = searchRoot.Connection
-        Dim namingContext As String = connection.Read("", New String() {"namingContexts"}).getAttribute("namingContexts").StringValue
         Dim attributes(PropertiesToLoad.Count - 1) As String
         PropertiesToLoad.CopyTo(attributes, 0)
-        Dim found As LdapSearchResults = connection.Search(namingContext, SearchScope, Filter, attributes, False)
+        Dim found As LdapSearchResults = searchRoot.Connection.Search(searchRoot.NamingContext, SearchScope, Filter, attributes, False)
         Dim results As New List(Of SearchResult)
         While found.hasMore()
             results.Add(New SearchResult(found.next()))
