@@ -145,10 +145,10 @@ Public Class _Default
                                 If cbShowAll.Checked = True Then
                                     dtPerson.Rows.Add(result1, result2, result3, result4, result5)
                                 Else
-                                    ' Three "Empty" placeholders give 5 + 5 + 5 = 15, so without
+                                    ' Three "Empty" placeholders mean no number at all; without
                                     ' cbShowAll a person with no desk, internal or mobile number
                                     ' is left out.
-                                    If Len(result2) + Len(result3) + Len(result4) = 15 Then
+                                    If result2 = "Empty" AndAlso result3 = "Empty" AndAlso result4 = "Empty" Then
                                     Else
                                         dtPerson.Rows.Add(result1, result2, result3, result4, result5)
                                     End If

@@ -91,8 +91,8 @@ Public Class PhonebookTests
         Dim listed As String() = Rows(Search("berg"))
         Assert.Contains("dberg|Not a number|104|0170 5550104", listed)
         Assert.Contains("eberg|030 5550105|Empty|Empty", listed)
-        Assert.Empty(Rows(Search("frank")))
-        Assert.Equal({"fberg|Empty|Empty|Empty"}, Rows(Search("frank", "cbShowAll", "on")))
+        Assert.Equal({"ofrank|Empty|12345|Empty"}, Rows(Search("frank")))
+        Assert.Equal({"fberg|Empty|Empty|Empty", "ofrank|Empty|12345|Empty"}, Rows(Search("frank", "cbShowAll", "on")))
     End Sub
 
     <Fact>
