@@ -221,7 +221,7 @@ Public Class _Default
         Dim rw As GridViewRow = gvPerson.SelectedRow
         ' Cell 0 holds the sAMAccountName, or the displayName when the account name was absent;
         ' the catch below covers the second case.
-        Dim strsAMAccountName As String = rw.Cells(0).Text
+        Dim strsAMAccountName As String = Server.HtmlDecode(rw.Cells(0).Text)
         Using entry As New DirectoryEntry
             Using dirsearcher As New DirectorySearcher(entry)
                 dirsearcher.Filter = "(&(objectCategory=user)(sAMAccountName=" & EscapeLdapValue(strsAMAccountName) & "))"

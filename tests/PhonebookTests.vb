@@ -39,7 +39,7 @@ Public Class PhonebookTests
 
     Private Shared Function Photo(page As String) As String
         Dim image As Match = Regex.Match(page, "<img id=""image1"" src=""([^""]+)""")
-        Return If(image.Success, image.Groups(1).Value, Nothing)
+        Return If(image.Success, WebUtility.HtmlDecode(image.Groups(1).Value), Nothing)
     End Function
 
     Private Shared Function Served(path As String) As Byte()
@@ -115,6 +115,7 @@ Public Class PhonebookTests
         Assert.NotNull(Served(shown))
         Assert.Null(Photo(Click(page, "Select$2")))
         Assert.Null(Photo(Click(page, "Select$6")))
+        Assert.NotNull(Served(Photo(Click(Search("sean"), "Select$0"))))
     End Sub
 
     <Fact>
