@@ -88,69 +88,69 @@ Public Class _Default
                 Using allusers As SearchResultCollection = dirsearcher.FindAll
 
                     If allusers.Count > 0 Then
-                        Dim result1 As String = Nothing
-                        Dim result2 As String = Nothing
-                        Dim result3 As String = Nothing
-                        Dim result4 As String = Nothing
-                        Dim result5 As String = Nothing
+                        Dim userName As String = Nothing
+                        Dim telephone As String = Nothing
+                        Dim ipPhone As String = Nothing
+                        Dim mobile As String = Nothing
+                        Dim mail As String = Nothing
 
 
                         For Each user As SearchResult In allusers
                             Try
                                 ' A missing attribute makes the (0) index throw, so the Catch
                                 ' supplies the fallback.
-                                result1 = user.Properties("sAMAccountName")(0).ToString
+                                userName = user.Properties("sAMAccountName")(0).ToString
                             Catch
-                                result1 = user.Properties("displayName")(0).ToString
+                                userName = user.Properties("displayName")(0).ToString
                             End Try
 
                             Try
                                 ' Values longer than 13 characters show as "Not a number"; a
                                 ' missing attribute shows as "Empty".
                                 If Len(user.Properties("telephoneNumber")(0).ToString) <= 13 Then
-                                    result2 = user.Properties("telephoneNumber")(0).ToString
+                                    telephone = user.Properties("telephoneNumber")(0).ToString
                                 Else
-                                    result2 = "Not a number"
+                                    telephone = "Not a number"
                                 End If
                             Catch
-                                result2 = "Empty"
+                                telephone = "Empty"
                             End Try
                             Try
                                 If Len(user.Properties("ipPhone")(0).ToString) <= 13 Then
-                                    result3 = user.Properties("ipPhone")(0).ToString
+                                    ipPhone = user.Properties("ipPhone")(0).ToString
                                 Else
-                                    result3 = "Not a number"
+                                    ipPhone = "Not a number"
                                 End If
                             Catch
-                                result3 = "Empty"
+                                ipPhone = "Empty"
                             End Try
                             Try
                                 If Len(user.Properties("mobile")(0).ToString) <= 13 Then
-                                    result4 = user.Properties("mobile")(0).ToString
+                                    mobile = user.Properties("mobile")(0).ToString
                                 Else
-                                    result4 = "Not a number"
+                                    mobile = "Not a number"
                                 End If
                             Catch
-                                result4 = "Empty"
+                                mobile = "Empty"
                             End Try
                             Try
-                                result5 = user.Properties("mail")(0).ToString
+                                mail = user.Properties("mail")(0).ToString
                             Catch
-                                result5 = "Empty"
+                                mail = "Empty"
                             End Try
                             ' Within one request ViewState returns the same table object, so rows
                             ' added here pile up in it.
                             If Me.ViewState("dtPerson") IsNot Nothing Then
                                 Dim dtPerson As DataTable = DirectCast(Me.ViewState("dtPerson"), DataTable)
                                 If cbShowAll.Checked = True Then
-                                    dtPerson.Rows.Add(result1, result2, result3, result4, result5)
+                                    dtPerson.Rows.Add(userName, telephone, ipPhone, mobile, mail)
                                 Else
                                     ' Three "Empty" placeholders mean no number at all; without
                                     ' cbShowAll a person with no desk, internal or mobile number
                                     ' is left out.
-                                    If result2 = "Empty" AndAlso result3 = "Empty" AndAlso result4 = "Empty" Then
+                                    If telephone = "Empty" AndAlso ipPhone = "Empty" AndAlso mobile = "Empty" Then
                                     Else
-                                        dtPerson.Rows.Add(result1, result2, result3, result4, result5)
+                                        dtPerson.Rows.Add(userName, telephone, ipPhone, mobile, mail)
                                     End If
                                 End If
                                 ' Rebinds after every row; the last pass shows the full result.
