@@ -258,9 +258,9 @@ Public Class _Default
             End If
             Dim bytes As Byte() = DirectCast(User.Properties("thumbnailPhoto")(0), Byte())
             Using ms As New MemoryStream(bytes)
-                Dim X = FromStream(ms)
-                X.Save(targetFile)
-                X.Dispose()
+                Dim photo = FromStream(ms)
+                photo.Save(targetFile)
+                photo.Dispose()
                 ' This relative URL points at the file just saved in the page folder.
                 image1.ImageUrl = strsAMAccountName & ".jpg"
                 image1.AlternateText = "Users Picture"
