@@ -206,12 +206,12 @@ Public Class _Default
         Dim strSortExpression As String() = Me.ViewState("SortExpression").ToString().Split(New Char() {" "c})
         If strSortExpression(0) = e.SortExpression Then
             If strSortExpression(1) = "ASC" Then
-                Me.ViewState("SortExpression") = Convert.ToString(e.SortExpression) & " DESC"
+                Me.ViewState("SortExpression") = e.SortExpression & " DESC"
             Else
-                Me.ViewState("SortExpression") = Convert.ToString(e.SortExpression) & " ASC"
+                Me.ViewState("SortExpression") = e.SortExpression & " ASC"
             End If
         Else
-            Me.ViewState("SortExpression") = Convert.ToString(e.SortExpression) & " ASC"
+            Me.ViewState("SortExpression") = e.SortExpression & " ASC"
         End If
         Me.BindGridView()
     End Sub
