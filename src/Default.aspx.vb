@@ -10,8 +10,6 @@ Public Class _Default
     Inherits System.Web.UI.Page
     Dim dtPerson As New DataTable
 
-    Private Item2 As String = Nothing
-
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         If Not IsPostBack Then
             pnlChkBoxes.Visible = True
@@ -28,8 +26,6 @@ Public Class _Default
 
     End Sub
 
-
-    Private TempImg As System.Drawing.Image
 
     Protected Sub btnSearch_Click1(ByVal sender As Object, ByVal e As EventArgs) Handles btnSearch.Click
         ' GetPic saves photos as .jpg in this folder, so each new search clears all of them.
